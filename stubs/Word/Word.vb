@@ -57,7 +57,6 @@ Public Class Document
 
     Public Sub Save()
         File.WriteAllLines(msFileName, msLines)
-        Saved = True
     End Sub
 
     Public Sub SaveAs2(FileName As String, Optional FileFormat As WdSaveFormat = WdSaveFormat.wdFormatDocumentDefault, Optional CompatibilityMode As WdCompatibilityMode = WdCompatibilityMode.wdCurrent)
