@@ -30,7 +30,7 @@ Class MainWindow
             ELSE RTRIM([UNC].[UNC]) + RTRIM(SUBSTRING([TDOC].[FILEPATH], 3, LEN([TDOC].[FILEPATH]) - 2)) END AS [FILEPATH]
   FROM [dbo].[TemplateDocuments] [TDOC]
        LEFT OUTER JOIN [dbo].[UNCAlias] [UNC]
-                    ON CASE WHEN LEN([TDOC].[FILEPATH]) < 3
+                    ON CASE WHEN LEN(ISNULL([TDOC].[FILEPATH], '')) < 3
                                  THEN 0
                             WHEN SUBSTRING([TDOC].[FiLEPATH], 2, 1) <> ':'
                                  THEN 0
@@ -45,7 +45,7 @@ Class MainWindow
             ELSE RTRIM([UNC].[UNC]) + RTRIM(SUBSTRING([TDOC].[FILEPATH], 3, LEN([TDOC].[FILEPATH]) - 2)) END AS [FILEPATH]
   FROM [dbo].[TemplateDocuments] [TDOC]
        LEFT OUTER JOIN [dbo].[UNCAlias] [UNC]
-                    ON CASE WHEN LEN([TDOC].[FILEPATH]) < 3
+                    ON CASE WHEN LEN(ISNULL([TDOC].[FILEPATH], '')) < 3
                                  THEN 0
                             WHEN SUBSTRING([TDOC].[FiLEPATH], 2, 1) <> ':'
                                  THEN 0
@@ -212,6 +212,11 @@ Class MainWindow
                 Catch ex As Exception
                     If moWDoc IsNot Nothing Then
                         Try
+                            moWDoc.Close(Word.WdSaveOptions.wdDoNotSaveChanges)
+                        Catch
+
+                        End Try
+                        Try
                             System.Runtime.InteropServices.Marshal.ReleaseComObject(moWDoc)
                         Catch
 
@@ -221,6 +226,7 @@ Class MainWindow
 
                     LogAction("ERROR: Cannot create Temporary Copy for DOCs")
                     LogAction("        " & ex.Message)
+                    Throw
                 End Try
             End If
 
@@ -465,8 +471,9 @@ Class MainWindow
 
                     End Try
                 End If
-            Catch
-
+            Catch ex As Exception
+                LogAction("ERROR: " & ex.Message)
+                LogAction("Processing Aborted")
             Finally
                 If oKHData IsNot Nothing Then
                     Try
