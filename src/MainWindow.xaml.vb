@@ -141,7 +141,7 @@ Class MainWindow
         End Try
 
 
-        Dim moWDoc As Word.Document = Nothing
+        Dim oWDoc As Word.Document = Nothing
         Dim sWDocCurrentAction As String = String.Empty
         Dim sTempFile As String = String.Empty
 
@@ -161,9 +161,9 @@ Class MainWindow
             'Open the File
             sWDocCurrentAction = "Open Document"
             If sExt = ".docx" Then 'Hopefully the testing that told us that we need to use .docx over .doc is no longer needed. I still want to check in case they forget.
-                moWDoc = moWApp.Documents.Open(FileName:=sFile)
+                oWDoc = moWApp.Documents.Open(FileName:=sFile)
             Else
-                moWDoc = moWApp.Documents.Open(FileName:=sFile, ConfirmConversions:=True, OpenAndRepair:=True)
+                oWDoc = moWApp.Documents.Open(FileName:=sFile, ConfirmConversions:=True, OpenAndRepair:=True)
             End If
 
             ' Word opens .doc and .rtf files, saves them as a .docx in the temp folder, closes the
@@ -189,39 +189,39 @@ Class MainWindow
 
                     'Save the Temp file
                     sWDocCurrentAction = "Save Temporary Document"
-                    moWDoc.SaveAs2(FileName:=sTempFile, FileFormat:=Word.WdSaveFormat.wdFormatDocumentDefault,
+                    oWDoc.SaveAs2(FileName:=sTempFile, FileFormat:=Word.WdSaveFormat.wdFormatDocumentDefault,
                                    CompatibilityMode:=Word.WdCompatibilityMode.wdCurrent)
 
                     Try
                         ' The original is closed unsaved, so it stays untouched until the final
                         ' save.
-                        moWDoc.Close(Word.WdSaveOptions.wdDoNotSaveChanges)
+                        oWDoc.Close(Word.WdSaveOptions.wdDoNotSaveChanges)
                     Catch
 
                     End Try
 
                     Try
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(moWDoc)
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oWDoc)
                     Catch
 
                     End Try
 
                     'Open the Temporary document to continue processing
-                    moWDoc = moWApp.Documents.Open(FileName:=sTempFile)
+                    oWDoc = moWApp.Documents.Open(FileName:=sTempFile)
 
                 Catch ex As Exception
-                    If moWDoc IsNot Nothing Then
+                    If oWDoc IsNot Nothing Then
                         Try
-                            moWDoc.Close(Word.WdSaveOptions.wdDoNotSaveChanges)
+                            oWDoc.Close(Word.WdSaveOptions.wdDoNotSaveChanges)
                         Catch
 
                         End Try
                         Try
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(moWDoc)
+                            System.Runtime.InteropServices.Marshal.ReleaseComObject(oWDoc)
                         Catch
 
                         End Try
-                        moWDoc = Nothing
+                        oWDoc = Nothing
                     End If
 
                     LogAction("ERROR: Cannot create Temporary Copy for DOCs")
@@ -234,9 +234,9 @@ Class MainWindow
             Dim iParCount As Integer = 0
             Dim iLoop As Integer = 0
 
-            ' From here on, for .doc and .rtf, moWDoc is the temporary .docx. For .docx it is the
+            ' From here on, for .doc and .rtf, oWDoc is the temporary .docx. For .docx it is the
             ' original, so the Save below already writes the source file.
-            With moWDoc 'This now applies even if processing .docx and the open document is the temporary .docx
+            With oWDoc 'This now applies even if processing .docx and the open document is the temporary .docx
                 'Set the Compatibility Mode to the latest version of Word
                 sWDocCurrentAction = "Set Compatibility Mode"
                 .SetCompatibilityMode(Word.WdCompatibilityMode.wdCurrent)
@@ -366,24 +366,24 @@ Class MainWindow
 
             'Release word doc
             Try
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(moWDoc)
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(oWDoc)
             Catch
 
             End Try
-            moWDoc = Nothing
+            oWDoc = Nothing
 
             LogAction("PROGRESS: COMPLETION: SUCCESS: File """ & sFile & """ Processed Successfully")
         Catch ex As Exception
             LogAction("ERROR: Error processing File """ & sFile & """")
             LogAction("        Current Action: " & sWDocCurrentAction)
             LogAction("            " & ex.Message)
-            If moWDoc IsNot Nothing Then
+            If oWDoc IsNot Nothing Then
                 Try
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(moWDoc)
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oWDoc)
                 Catch
 
                 End Try
-                moWDoc = Nothing
+                oWDoc = Nothing
             End If
             ' Word is quit only when opening or saving the temp copy failed. With moWApp set to
             ' Nothing, the next ProcessFile creates a fresh instance.
@@ -405,27 +405,27 @@ Class MainWindow
             End If
         Finally
             'Tried and Much cringing later and here it is - the Final Fix! Hopefully!
-            If moWDoc IsNot Nothing Then
+            If oWDoc IsNot Nothing Then
                 ' Marking the document Saved keeps Close from prompting in the visible Word
                 ' instance.
-                If Not moWDoc.Saved Then
+                If Not oWDoc.Saved Then
                     Try
-                        moWDoc.Saved = True
+                        oWDoc.Saved = True
                     Catch
 
                     End Try
                 End If
                 Try
-                    moWDoc.Close(Word.WdSaveOptions.wdDoNotSaveChanges)
+                    oWDoc.Close(Word.WdSaveOptions.wdDoNotSaveChanges)
                 Catch ex As Exception
 
                 End Try
                 Try
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(moWDoc)
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oWDoc)
                 Catch
 
                 End Try
-                moWDoc = Nothing
+                oWDoc = Nothing
             End If
 
         End Try
