@@ -190,7 +190,7 @@ Class MainWindow
                     'Save the Temp file
                     sWDocCurrentAction = "Save Temporary Document"
                     oWDoc.SaveAs2(FileName:=sTempFile, FileFormat:=Word.WdSaveFormat.wdFormatDocumentDefault,
-                                   CompatibilityMode:=Word.WdCompatibilityMode.wdCurrent)
+                                  CompatibilityMode:=Word.WdCompatibilityMode.wdCurrent)
 
                     Try
                         ' The original is closed unsaved, so it stays untouched until the final
